@@ -1,0 +1,6 @@
+''' <summary>
+''' This part adds no members. The layout is defined in the designer partial.
+''' </summary>
+Friend Class InputBox
+
+End Class
