@@ -110,7 +110,7 @@ Public Class ErrorReportForm
             "64-bit OS: " & Environment.Is64BitOperatingSystem.ToString() & vbCrLf &
             "64-bit Process: " & Environment.Is64BitProcess.ToString() & vbCrLf &
             "ProcessorCount: " & Environment.ProcessorCount.ToString() & vbCrLf &
-            "ProcessId: " & Environment.ProcessId.ToString() & vbCrLf &
+            "ProcessId: " & Process.GetCurrentProcess().Id.ToString() & vbCrLf &
             "Culture: " & System.Globalization.CultureInfo.CurrentCulture.Name.ToString() & vbCrLf &
             "UICulture: " & System.Globalization.CultureInfo.CurrentUICulture.Name.ToString() & vbCrLf &
             "TimeZone: " & System.TimeZoneInfo.Local.DisplayName.ToString() & vbCrLf &

@@ -149,7 +149,7 @@ Public Module ErrorReporter
 		Dim IsWin64 = Environment.Is64BitOperatingSystem.ToString()
 		Dim IsProcEnv = Environment.Is64BitProcess.ToString()
 		Dim ProcCount = Environment.ProcessorCount.ToString()
-		Dim ProcId = Environment.ProcessId.ToString()
+		Dim ProcId = Process.GetCurrentProcess().Id.ToString()
 		Dim culture = System.Globalization.CultureInfo.CurrentCulture.Name.ToString()
 		Dim UICulture = System.Globalization.CultureInfo.CurrentUICulture.Name.ToString()
 		Dim zone = TimeZoneInfo.Local.DisplayName.ToString()

@@ -79,12 +79,12 @@ Public Module ExportImportCrypto
                 aesKey = New Byte(31) {}
                 ' 32 random bytes make this AES-256. This same key is wrapped twice in steps 5 and
                 ' 6.
-                RandomNumberGenerator.Fill(aesKey)
+                RandomNumberGenerator.Create().GetBytes(aesKey)
 
                 ' 12 bytes is the standard AesGcm nonce size. The nonce is random and used once
                 ' under this key.
                 payloadNonce = New Byte(11) {}
-                RandomNumberGenerator.Fill(payloadNonce)
+                RandomNumberGenerator.Create().GetBytes(payloadNonce)
 
                 ' GCM output is exactly as long as its input, so the cipher buffer matches the
                 ' plaintext length.
@@ -98,7 +98,7 @@ Public Module ExportImportCrypto
                 ' 5) Adgangskodevej: PBKDF2(password) -> KEKpwd ; wrap aesKey med AES-GCM
                 pbkdfSalt = New Byte(GCM_TAG_BYTES - 1) {}
                 ' The salt is 16 bytes because it reuses the tag-size constant.
-                RandomNumberGenerator.Fill(pbkdfSalt)
+                RandomNumberGenerator.Create().GetBytes(pbkdfSalt)
 
                 ' The iteration count is stored in the container, and import reads it from there.
                 ' Changing this value only affects new exports.
@@ -107,7 +107,7 @@ Public Module ExportImportCrypto
                 kekPwd = DeriveKeyPbkdf2(filePassword, pbkdfSalt, pbkdfIters, 32)
 
                 keyNoncePwd = New Byte(11) {}
-                RandomNumberGenerator.Fill(keyNoncePwd)
+                RandomNumberGenerator.Create().GetBytes(keyNoncePwd)
 
                 keyCipherPwd = New Byte(aesKey.Length - 1) {}
                 keyTagPwd = New Byte(GCM_TAG_BYTES - 1) {}

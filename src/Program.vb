@@ -25,7 +25,7 @@ Module Program
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 
-        Application.Run(New Form1())
+        Application.Run(Form1)
     End Sub
 
     Private Sub OnUiThreadException(sender As Object, e As ThreadExceptionEventArgs)

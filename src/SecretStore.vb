@@ -271,7 +271,7 @@ Public Module SecretStore
             End If
 
             Dim newSalt = New Byte(InstallationSaltSize - 1) {}
-            RandomNumberGenerator.Fill(newSalt)
+            RandomNumberGenerator.Create().GetBytes(newSalt)
             File.WriteAllBytes(SaltFilePath, newSalt)
             Return newSalt
         Catch

@@ -65,7 +65,7 @@ Public NotInheritable Class VersionChecker
 
     Public Shared Async Function CheckForUpdatesAsync(Optional cancellationToken As Threading.CancellationToken = Nothing) As Threading.Tasks.Task(Of UpdateCheckResult)
         Dim versionUrl As String = GetValidatedHttpsUrl(My.Settings.VersionUrl, "VersionUrl")
-        Dim response As String = Await _httpClient.GetStringAsync(versionUrl, cancellationToken)
+        Dim response As String = Await (Await _httpClient.GetAsync(versionUrl, cancellationToken)).EnsureSuccessStatusCode().Content.ReadAsStringAsync()
         Dim manifest As UpdateManifest = JsonSerializer.Deserialize(Of UpdateManifest)(response, New JsonSerializerOptions() With {
             .PropertyNameCaseInsensitive = True})
 
