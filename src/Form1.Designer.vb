@@ -62,7 +62,7 @@ Partial Class Form1
         ' 
         BtnHelpSet.Location = New System.Drawing.Point(12, 100)
         BtnHelpSet.Name = "BtnHelpSet"
-        BtnHelpSet.Size = New System.Drawing.Size(125, 23)
+        BtnHelpSet.Size = New System.Drawing.Size(125, 27)
         BtnHelpSet.TabIndex = 3
         BtnHelpSet.Text = "Help and settings"
         BtnHelpSet.UseVisualStyleBackColor = True
@@ -71,16 +71,16 @@ Partial Class Form1
         ' 
         BtnImpExp.Location = New System.Drawing.Point(147, 100)
         BtnImpExp.Name = "BtnImpExp"
-        BtnImpExp.Size = New System.Drawing.Size(125, 23)
+        BtnImpExp.Size = New System.Drawing.Size(125, 27)
         BtnImpExp.TabIndex = 4
         BtnImpExp.Text = "Export/Import"
         BtnImpExp.UseVisualStyleBackColor = True
         ' 
         ' BtnCoffee
         ' 
-        BtnCoffee.Location = New System.Drawing.Point(12, 129)
+        BtnCoffee.Location = New System.Drawing.Point(12, 133)
         BtnCoffee.Name = "BtnCoffee"
-        BtnCoffee.Size = New System.Drawing.Size(260, 23)
+        BtnCoffee.Size = New System.Drawing.Size(260, 27)
         BtnCoffee.TabIndex = 5
         BtnCoffee.Text = "Buy me a coffee"
         BtnCoffee.UseVisualStyleBackColor = True
@@ -89,7 +89,7 @@ Partial Class Form1
         ' 
         AutoScaleDimensions = New System.Drawing.SizeF(7.0F, 15.0F)
         AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        ClientSize = New System.Drawing.Size(284, 164)
+        ClientSize = New System.Drawing.Size(284, 172)
         Controls.Add(BtnCoffee)
         Controls.Add(BtnImpExp)
         Controls.Add(BtnHelpSet)
@@ -99,6 +99,7 @@ Partial Class Form1
         FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         MaximizeBox = False
         Name = "Form1"
+        StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Text = "BrineRia"
         ResumeLayout(False)
         PerformLayout()

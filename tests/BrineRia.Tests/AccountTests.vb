@@ -1,0 +1,79 @@
+Imports System.Collections.Specialized
+Imports BrineRia
+Imports CredentialManagement
+
+Public Class AccountTests
+
+    Private Shared Sub ClearStore()
+        For Each c In New CredentialSet("*").Load()
+            c.Delete()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LoadAccounts_MigratesBareUserNamesOnce()
+        Dim id = Guid.NewGuid().ToString("D")
+        Dim list As New StringCollection From {id & "|bob", "carol", ""}
+        Dim migrated = False
+        Dim accounts = AccountCatalog.LoadAccountsFromSettings(list, migrated)
+
+        Assert.True(migrated)
+        Assert.Equal({"bob", "carol"}, accounts.Select(Function(a) a.Username))
+        Assert.Equal(id, accounts(0).Id)
+        Assert.True(Guid.TryParse(accounts(1).Id, Nothing))
+
+        AccountCatalog.SaveAccountsToSettings(list, accounts)
+        migrated = False
+        Dim again = AccountCatalog.LoadAccountsFromSettings(list, migrated)
+        Assert.False(migrated)
+        Assert.Equal(accounts.Select(Function(a) a.Id), again.Select(Function(a) a.Id))
+    End Sub
+
+    <Fact>
+    Public Sub Credentials_OnlyThePrefixIsExportedAndDeleted()
+        ClearStore()
+        CredentialHelper.SaveSingle("dave", "pw1", "1")
+        CredentialHelper.SaveSingle("erin", "pw2", "2")
+        Dim other As New Credential With {.Target = "Other:1", .Username = "frank", .Password = "pw3"}
+        other.Save()
+
+        Assert.Equal({("dave", "pw1"), ("erin", "pw2")}, CredentialHelper2.EnumerateAllWithPrefix("BrineRia:").OrderBy(Function(p) p.Item1))
+        Dim result = CredentialHelper.DeleteAllBrineRiaCredentials()
+        Assert.Equal((2, 2, 0), result)
+        Assert.Empty(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+        Assert.Single(New CredentialSet("Other:*").Load())
+    End Sub
+
+    <Fact>
+    Public Sub DeleteAllCredentials_AsksTwiceThenClearsStoreListAndMainWindow()
+        ClearStore()
+        CredentialHelper.SaveSingle("gina", "pw", "7")
+        My.Settings.MyList = New StringCollection From {"7|gina"}
+        My.Forms.Form1.Show()
+        My.Forms.Form1.LoadUserNames()
+        Using helpSet As New FormHelpSet()
+            helpSet.Show()
+            DialogDriver.Pump(300)
+
+            Using driver As New DialogDriver("delete", "DELETE ONE")
+                helpSet.BtnDeleteAllCreds.PerformClick()
+                Assert.Equal({"Deletion cancelled. Confirmation text did not match."}, driver.Messages)
+            End Using
+            Assert.Single(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+
+            Using driver As New DialogDriver("DELETE", "DELETE ALL")
+                helpSet.BtnDeleteAllCreds.PerformClick()
+                Assert.Equal({"Done. Deleted 1 of 1 credential(s)."}, driver.Messages)
+            End Using
+            Assert.Empty(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+            Assert.Null(My.Settings.MyList)
+            Assert.Empty(My.Forms.Form1.ComboBoxUserName.Items)
+
+            Using driver As New DialogDriver("DELETE", "DELETE ALL")
+                helpSet.BtnDeleteAllCreds.PerformClick()
+                Assert.Equal({"No BrineRia credentials were found in Windows Credential Store."}, driver.Messages)
+            End Using
+        End Using
+    End Sub
+
+End Class
