@@ -57,6 +57,8 @@ Public Class Form1
         Using impExp As New formImpExp()
             impExp.ShowDialog(Me)
         End Using
+        ' Mono leaves the owner disabled when a modal dialog ends by Hide, as export does.
+        Enabled = True
         LoadUserNames()
     End Sub
 
