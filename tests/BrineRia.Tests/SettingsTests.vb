@@ -39,6 +39,25 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub Save_KeepsTheSettingsLeftAtTheirDefaults()
+        My.Settings.Save()
+        Dim userConfig = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)).
+            GetFiles("user.config", SearchOption.AllDirectories).OrderBy(Function(f) f.LastWriteTimeUtc).Last().FullName
+        IO.File.Delete(userConfig)
+        ' A fresh instance, as at a start of the program, has read none of its values yet.
+        Dim started As New My.MySettings()
+        started.UiTheme = "Nord"
+        started.Save()
+
+        ' What the next start reads.
+        Dim saved = IO.File.ReadAllText(userConfig)
+        Assert.Contains("<value>Nord</value>", saved)
+        Assert.Contains("<value>https://vendor.example/brineria/version.json</value>", saved)
+        Assert.Contains("<value>https://vendor.example/api/errorreport</value>", saved)
+        My.Settings.Reload()
+    End Sub
+
+    <Fact>
     Public Sub SettingsHelper_RejectsUnknownNamesAndWrongKinds()
         Dim file = Path.GetTempFileName()
         Assert.Throws(Of ArgumentException)(Sub() SettingsHelper.ExportSelectedSettings(file, "NoSuchSetting"))
