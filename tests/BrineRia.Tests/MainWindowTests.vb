@@ -7,6 +7,8 @@ Public Class MainWindowTests
     Public Sub Form1_ShowsItsPartsThemedAndOpensEachWindow()
         My.Settings.UiTheme = "Nord"
         My.Settings.MyList = New StringCollection From {"alice"}
+        ' A new default instance, so its Load reads the list, as at the start of the program.
+        My.Forms.Form1 = Nothing
         Dim main = My.Forms.Form1
         main.Show()
         DialogDriver.Pump(300)
