@@ -175,6 +175,21 @@ Public Class WebServiceTests
     End Sub
 
     <Fact>
+    Public Sub CheckForUpdates_UpdateNowHandsTheDownloadToTheBrowser()
+        Dim browserLog = If(Environment.GetEnvironmentVariable("BRINERIA_BROWSER_LOG"), "/tmp/brineria-browser.log")
+        Dim url = "https://vendor.example/brineria/download/" & Guid.NewGuid().ToString("N")
+        WriteManifest("99.0", url)
+        CheckForUpdates(Sub(prompt) prompt.btnUpdateNow.PerformClick())
+
+        ' The browser runs as a process of its own.
+        Dim until = Date.Now.AddSeconds(5)
+        While Not (File.Exists(browserLog) AndAlso File.ReadAllLines(browserLog).Contains(url)) AndAlso Date.Now < until
+            DialogDriver.Pump(50)
+        End While
+        Assert.Contains(url, File.ReadAllLines(browserLog))
+    End Sub
+
+    <Fact>
     Public Sub CheckForUpdates_SaysLatestVersionOrError()
         WriteManifest("0.0.1", "https://vendor.example/brineria/download")
         Assert.Equal({"You already have the latest version."}, CheckForUpdates(Nothing))
