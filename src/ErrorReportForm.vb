@@ -159,13 +159,15 @@ Public Class ErrorReportForm
 
     ' --- Unsubscribe from static event and timer event to prevent memory leaks and disposed form issues ---
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
-        RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
+        ' Mono closes a socket not its own when the last handler is removed, and the report's HTTPS
+        ' request then hangs. There the handler stays; it does nothing once the form is disposed.
+        If Type.GetType("Mono.Runtime") Is Nothing Then RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
         MyBase.OnFormClosed(e)
 
         ' Unsubscribe event handlers to avoid dangling event subscription (and possible memory leak!)
         Me.internetTimer.Stop()
         RemoveHandler Me.internetTimer.Tick, AddressOf InternetTimer_Tick
-        RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
+        If Type.GetType("Mono.Runtime") Is Nothing Then RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
         MyBase.OnFormClosed(e)
     End Sub
 

@@ -730,6 +730,8 @@ Public Class FormHelpSet
             SuppressLinkPreview(WebView21)
             Exit Sub
         End If
+        ' A navigation cancelled in NavigationStarting also ends here, unsuccessful; the page stays.
+        If e.WebErrorStatus = CoreWebView2WebErrorStatus.OperationCanceled Then Exit Sub
 
         Dim currentSource = If(WebView21.Source?.ToString(), String.Empty)
         ' Only failed loads of help pages are replaced with the missing-file page. Failures on any
@@ -813,14 +815,15 @@ Public Class FormHelpSet
 
         PanelAcceptEULA.Dock = DockStyle.Fill
         PanelAcceptEULA.Margin = Padding.Empty
+        ' The layout joins the form first: Mono shows panels moved into a container only when it has a window.
+        If _eulaLayout.Parent Is Nothing Then
+            Me.Controls.Add(_eulaLayout)
+        End If
         If Not _eulaLayout.Controls.Contains(PanelEULA) Then
             _eulaLayout.Controls.Add(PanelEULA, 0, 0)
         End If
         If Not _eulaLayout.Controls.Contains(PanelAcceptEULA) Then
             _eulaLayout.Controls.Add(PanelAcceptEULA, 0, 1)
-        End If
-        If _eulaLayout.Parent Is Nothing Then
-            Me.Controls.Add(_eulaLayout)
         End If
 
 

@@ -6,9 +6,11 @@ dotnet build tests/BrineRia.Tests/BrineRia.Tests.vbproj -nologo -v q
 dotnet build stubs/WebServer/WebServer.vbproj -nologo -v q
 bash stubs/webserver.sh
 export MONO_IOMAP=all PATH="$PWD/stubs/browser:$PATH"
-runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+# Mono takes Application.StartupPath from the runner, so it runs beside the program's Help folder.
+out=tests/BrineRia.Tests/bin/Debug/net48
+cp "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net472/xunit.* "$out/"
 status=0
-xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" tests/BrineRia.Tests/bin/Debug/net48/BrineRia.Tests.dll -noshadow \
+xvfb-run -a -s "-screen 0 1280x1024x24" mono "$out/xunit.console.exe" "$out/BrineRia.Tests.dll" -noshadow \
     | tee /tmp/brineria-tests.log || status=$?
 # The runner's summary as the plain closing line: "N passed, N failed".
 sed -nE 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/p' /tmp/brineria-tests.log |

@@ -3,7 +3,8 @@ Imports BrineRia
 
 ''' <summary>
 ''' Answers the modal dialogs that a job opens, from a timer on the UI thread: each
-''' SimpleInputDialog gets the next of the given texts (Nothing cancels it), each message box is
+''' SimpleInputDialog gets the next of the given texts (Nothing cancels it), as does the comment of
+''' the error report, sent once it can be, each message box is
 ''' closed and its text kept, and any other modal window is kept with its owner and closed.
 ''' </summary>
 Friend NotInheritable Class DialogDriver
@@ -33,6 +34,14 @@ Friend NotInheritable Class DialogDriver
                     dialog.Controls.OfType(Of TextBox)().Single().Text = text
                     dialog.AcceptButton.PerformClick()
                 End If
+            ElseIf TypeOf dialog Is ErrorReportForm Then
+                ' Send is enabled once the internet check has passed; the next text is the comment.
+                If Not CType(dialog.AcceptButton, Button).Enabled Then
+                    _handled.Remove(dialog)
+                    Continue For
+                End If
+                dialog.Controls.OfType(Of TextBox)().Single(Function(t) Not t.ReadOnly).Text = _inputs.Dequeue()
+                dialog.AcceptButton.PerformClick()
             ElseIf dialog.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
                 dialog.Close()

@@ -250,6 +250,22 @@ Public Class WebServiceTests
     End Sub
 
     <Fact>
+    Public Sub UnhandledException_IsSentWithTheUsersComment()
+        UseApiKey(File.ReadAllText(Path.Combine(StubDir, "reportkey.txt")).Trim())
+        Dim comment = "Reach me at " & Guid.NewGuid().ToString("N")
+        My.Forms.Form1.Show()
+        Using driver As New DialogDriver(comment)
+            ' What Program's handlers do with an exception nothing caught.
+            Dim reported = ExceptionReporter.ReportExceptionSafeAsync(New InvalidOperationException("Boom"), "Global UI thread exception")
+            Wait(reported.ContinueWith(Function(t) True))
+            DialogDriver.Pump(100)
+            Assert.StartsWith("Thank you very much for your error message", driver.Messages.Single())
+        End Using
+        Dim stored = Directory.GetFiles(Path.Combine(StubDir, "reports")).Select(Function(f) File.ReadAllText(f)).Single(Function(t) t.Contains(comment))
+        Assert.Contains("Boom", stored)
+    End Sub
+
+    <Fact>
     Public Sub PingAsync_AnswersWithoutAKey()
         My.Settings.ApiUrl = ApiUrl & "/"
         Assert.Equal("pong", Wait(ErrorReporter.PingAsync()))
