@@ -76,4 +76,32 @@ Public Class AccountTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ExportedAccounts_ComeBackToTheStoreAndTheMainWindowList()
+        ClearStore()
+        CredentialHelper.SaveSingle("hanna", "pw-1", "8")
+        Dim backup = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "backup.pww")
+        Directory.CreateDirectory(Path.GetDirectoryName(backup))
+        My.Forms.Form1.Show()
+        Using impExp As New formImpExp(), driver As New DialogDriver("File-Pass1!", "File-Pass1!", "Cert-Pass1!", "Cert-Pass1!", backup)
+            impExp.Show(My.Forms.Form1)
+            impExp.ButtonExport.PerformClick()
+            Assert.StartsWith("Export completed.", driver.Messages.Single())
+        End Using
+        Assert.True(File.Exists(Path.ChangeExtension(backup, ".pfx")))
+
+        ClearStore()
+        My.Settings.MyList = Nothing
+        ' The certificate is still in the store, so its password is cancelled.
+        Using impExp As New formImpExp(), driver As New DialogDriver("File-Pass1!", Nothing, backup)
+            impExp.Show(My.Forms.Form1)
+            impExp.ButtonImport.PerformClick()
+            Assert.Equal({"Import completed: 1 entries."}, driver.Messages)
+        End Using
+        My.Forms.Form1.LoadUserNames()
+
+        Assert.Equal({("hanna", "pw-1")}, CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+        Assert.Equal({"hanna"}, My.Forms.Form1.ComboBoxUserName.Items.Cast(Of AccountItem)().Select(Function(a) a.Username))
+    End Sub
+
 End Class

@@ -3,8 +3,8 @@ Imports BrineRia
 
 ''' <summary>
 ''' Answers the modal dialogs that a job opens, from a timer on the UI thread: each
-''' SimpleInputDialog gets the next of the given texts (Nothing cancels it), as does the comment of
-''' the error report, sent once it can be, each message box is
+''' SimpleInputDialog gets the next of the given texts (Nothing cancels it), as do the file
+''' dialogs (the file name) and the error report (the comment, sent once it can be), each message box is
 ''' closed and its text kept, and any other modal window is kept with its owner and closed.
 ''' </summary>
 Friend NotInheritable Class DialogDriver
@@ -41,6 +41,10 @@ Friend NotInheritable Class DialogDriver
                     Continue For
                 End If
                 dialog.Controls.OfType(Of TextBox)().Single(Function(t) Not t.ReadOnly).Text = _inputs.Dequeue()
+                dialog.AcceptButton.PerformClick()
+            ElseIf dialog.GetType().FullName = "System.Windows.Forms.CommonDialog+DialogForm" Then
+                ' Mono's open and save dialogs: the next text is the file name.
+                dialog.Controls.OfType(Of ComboBox)().Single(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = _inputs.Dequeue()
                 dialog.AcceptButton.PerformClick()
             ElseIf dialog.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
