@@ -104,4 +104,22 @@ Public Class AccountTests
         Assert.Equal({"hanna"}, My.Forms.Form1.ComboBoxUserName.Items.Cast(Of AccountItem)().Select(Function(a) a.Username))
     End Sub
 
+    <Fact>
+    Public Sub Export_RefusesEmptyMismatchedAndWeakPasswordsBeforeAskingForAFile()
+        My.Forms.Form1.Show()
+        Using impExp As New formImpExp()
+            impExp.Show(My.Forms.Form1)
+            For Each attempt In {({""}, "Password can not be empty"),
+                                 ({"File-Pass1!", "File-Pass2!"}, "Password does not match. Try again"),
+                                 ({"weakpassword", "weakpassword"}, "Password must be at least 8 characters"),
+                                 ({"File-Pass1!", "File-Pass1!", "Cert-Pass1!", "Cert-Pass1?"}, "Password does not match. Try again")}
+                Using driver As New DialogDriver(attempt.Item1)
+                    impExp.ButtonExport.PerformClick()
+                    Assert.StartsWith(attempt.Item2, driver.Messages.Single())
+                    Assert.Empty(driver.Windows)
+                End Using
+            Next
+        End Using
+    End Sub
+
 End Class
