@@ -16,6 +16,8 @@ Friend NotInheritable Class DialogDriver
     Public ReadOnly Messages As New List(Of String)
     Public ReadOnly Windows As New List(Of Form)
     Public ReadOnly Owners As New List(Of Form)
+    ''' <summary>Handles any other modal window in place of closing it.</summary>
+    Public Property Answer As Action(Of Form)
 
     Public Sub New(ParamArray inputs As String())
         _inputs = New Queue(Of String)(inputs)
@@ -52,7 +54,7 @@ Friend NotInheritable Class DialogDriver
             Else
                 Windows.Add(dialog)
                 Owners.Add(dialog.Owner)
-                dialog.Close()
+                If Answer Is Nothing Then dialog.Close() Else Answer.Invoke(dialog)
             End If
         Next
     End Sub

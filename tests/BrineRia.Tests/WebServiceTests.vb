@@ -105,35 +105,18 @@ Public Class WebServiceTests
     ''' one shows) and returns the texts of the message boxes shown.
     ''' </summary>
     Private Shared Function CheckForUpdates(answer As Action(Of FormUpdatePrompt)) As List(Of String)
-        Dim messages As New List(Of String)
-        Dim finished = False
-        Using help As New FormHelpSet(), timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick,
-                Sub()
-                    For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.Modal).ToList()
-                        If TypeOf dialog Is FormUpdatePrompt Then
-                            answer(DirectCast(dialog, FormUpdatePrompt))
-                        ElseIf dialog.GetType().Name = "MessageBoxForm" Then
-                            messages.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
-                            dialog.Close()
-                        Else
-                            Continue For
-                        End If
-                        finished = True
-                    Next
-                End Sub
+        Using help As New FormHelpSet(), driver As New DialogDriver() With {.Answer = Sub(prompt) answer(DirectCast(prompt, FormUpdatePrompt))}
             help.Show()
             DialogDriver.Pump(300)
-            timer.Start()
             help.BtnChkUpdate.PerformClick()
             Dim until = Date.Now.AddSeconds(15)
-            While Not finished AndAlso Date.Now < until
+            While driver.Messages.Count + driver.Windows.Count = 0 AndAlso Date.Now < until
                 DialogDriver.Pump(50)
             End While
             DialogDriver.Pump(100)
-            Assert.True(finished, "No update prompt or message was shown.")
+            Assert.True(driver.Messages.Count + driver.Windows.Count > 0, "No update prompt or message was shown.")
+            Return driver.Messages
         End Using
-        Return messages
     End Function
 
     <Fact>
