@@ -241,6 +241,7 @@ Partial Class FormHelpSet
         Me.Controls.Add(Me.cboTheme)
         Me.Controls.Add(Me.BtnEULA)
         Me.Controls.Add(Me.txtHotkey)
+        Me.Font = New System.Drawing.Font("Segoe UI", 9.0!)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "FormHelpSet"
         Me.Text = "Help and settings"

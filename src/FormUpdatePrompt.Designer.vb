@@ -117,6 +117,7 @@ Partial Class FormUpdatePrompt
         Me.Controls.Add(Me.btnUpdateNow)
         Me.Controls.Add(Me.lblMessage)
         Me.Controls.Add(Me.Label1)
+        Me.Font = New System.Drawing.Font("Segoe UI", 9.0!)
         Me.Name = "FormUpdatePrompt"
         Me.Text = "Update available"
         Me.GroupBoxPospone.ResumeLayout(False)

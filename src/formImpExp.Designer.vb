@@ -72,6 +72,7 @@ Partial Class formImpExp
         Controls.Add(Label1)
         Controls.Add(ButtonImport)
         Controls.Add(ButtonExport)
+        Font = New System.Drawing.Font("Segoe UI", 9.0F)
         Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Name = "FormImpExp"
         Text = "Export/Import list"

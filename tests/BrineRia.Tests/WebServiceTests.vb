@@ -4,12 +4,18 @@ Imports BrineRia
 ''' <summary>
 ''' The update check, the error reports and the key service, against the stand-in web server
 ''' that stubs/webserver.sh starts; its data folder is BRINERIA_STUB_DIR (default
-''' /tmp/brineria-webserver), where these tests write the manifest.
+''' /tmp/brineria-webserver), where these tests write the manifest and put it back after each.
 ''' </summary>
 Public Class WebServiceTests
+    Implements IDisposable
 
     Private Shared ReadOnly StubDir As String = If(Environment.GetEnvironmentVariable("BRINERIA_STUB_DIR"), "/tmp/brineria-webserver")
     Private Const ApiUrl As String = "https://vendor.example/api/errorreport"
+    Private ReadOnly _manifest As String = File.ReadAllText(Path.Combine(StubDir, "version.json"))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.WriteAllText(Path.Combine(StubDir, "version.json"), _manifest)
+    End Sub
 
     ''' <summary>
     ''' Waits for the task with the message loop running: WinForms under Mono wants the tests on
