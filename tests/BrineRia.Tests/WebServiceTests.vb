@@ -11,10 +11,11 @@ Public Class WebServiceTests
 
     Private Shared ReadOnly StubDir As String = If(Environment.GetEnvironmentVariable("BRINERIA_STUB_DIR"), "/tmp/brineria-webserver")
     Private Const ApiUrl As String = "https://vendor.example/api/errorreport"
-    Private ReadOnly _manifest As String = File.ReadAllText(Path.Combine(StubDir, "version.json"))
+    Private Shared ReadOnly ManifestPath As String = Path.Combine(StubDir, "version.json")
+    Private ReadOnly _manifest As String = File.ReadAllText(ManifestPath)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        File.WriteAllText(Path.Combine(StubDir, "version.json"), _manifest)
+        File.WriteAllText(ManifestPath, _manifest)
     End Sub
 
     ''' <summary>
@@ -31,7 +32,7 @@ Public Class WebServiceTests
 
     Private Shared Sub WriteManifest(version As String, downloadUrl As String, Optional mandatory As Boolean = False)
         My.Settings.VersionUrl = "https://vendor.example/brineria/version.json"
-        File.WriteAllText(Path.Combine(StubDir, "version.json"),
+        File.WriteAllText(ManifestPath,
             $"{{""version"":""{version}"",""downloadUrl"":""{downloadUrl}"",""mandatory"":{mandatory.ToString().ToLowerInvariant()}}}")
     End Sub
 
