@@ -15,7 +15,9 @@ data="$(mktemp -d)"
 secret=/usr/share/BrineRia/Data/HttpsData.dat
 cp "$secret" "$data/secret"
 status=0
+# In the runner's own AppDomain: Mono now and then hangs for good unloading the tests' domain.
 XDG_DATA_HOME="$data" xvfb-run -a -s "-screen 0 1280x1024x24" mono "$out/xunit.console.exe" "$out/BrineRia.Tests.dll" -noshadow \
+    -appdomains denied \
     | tee /tmp/brineria-tests.log || status=$?
 cp "$data/secret" "$secret"
 rm -rf "$data"
