@@ -162,7 +162,6 @@ Public Class ErrorReportForm
         ' Mono closes a socket not its own when the last handler is removed, and the report's HTTPS
         ' request then hangs. There the handler stays; it does nothing once the form is disposed.
         If Type.GetType("Mono.Runtime") Is Nothing Then RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
-        MyBase.OnFormClosed(e)
 
         ' Unsubscribe event handlers to avoid dangling event subscription (and possible memory leak!)
         Me.internetTimer.Stop()

@@ -22,8 +22,8 @@ Public Module ErrorReporter
 			End If
 		End Using
 
-		' The first open form becomes the owner of every message box below.
-		Dim owner As IWin32Window = Application.OpenForms(0)
+		' The first open form, if any, becomes the owner of every message box below.
+		Dim owner As IWin32Window = If(Application.OpenForms.Count > 0, Application.OpenForms(0), Nothing)
 
 		Try
 			' Send fejl til webservice
@@ -141,7 +141,7 @@ Public Module ErrorReporter
 		}
 		' Service now requires timestamp in specific format
 		Dim utcTime As DateTime = DateTime.UtcNow
-		payload.timestamp = utcTime.ToString("yyyy-MM-ddTHH:mm:ssZ") & vbCrLf + vbCrLf + "========================================"
+		payload.timestamp = utcTime.ToString("yyyy-MM-ddTHH:mm:ssZ", System.Globalization.CultureInfo.InvariantCulture)
 
 		Dim OSArch = RuntimeInformation.OSArchitecture.ToString()
 		Dim AppArch = RuntimeInformation.ProcessArchitecture.ToString()

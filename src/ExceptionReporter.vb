@@ -39,7 +39,7 @@ Public NotInheritable Class ExceptionReporter
         End If
 
         Try
-            Dim innerEx = ex
+            Dim innerEx = ex.GetBaseException()
 
             ' The original exception is passed as InnerException, so the service still receives
             ' its own type and stack trace.

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 
 Public Module IdleDetector
 
-    <DllImport("user32.dll")>
+    <DllImport("user32.dll", SetLastError:=True)>
     Private Function GetLastInputInfo(ByRef plii As LASTINPUTINFO) As Boolean
     End Function
 

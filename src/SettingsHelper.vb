@@ -25,6 +25,10 @@ Public NotInheritable Class SettingsHelper
             ' reads back.
             If TypeOf value Is System.Collections.Specialized.StringCollection Then
                 exportData(settingName) = DirectCast(value, System.Collections.Specialized.StringCollection).Cast(Of String)().ToList()
+            ElseIf value IsNot Nothing AndAlso Not TypeOf value Is IConvertible Then
+                ' A structured value such as a Color, Size or TimeSpan is written as its
+                ' TypeConverter's invariant text, which ConvertValue reads back.
+                exportData(settingName) = System.ComponentModel.TypeDescriptor.GetConverter(value).ConvertToInvariantString(value)
             Else
                 exportData(settingName) = value
             End If
@@ -65,6 +69,10 @@ Public NotInheritable Class SettingsHelper
             Dim value = My.Settings(setting.Name)
             If TypeOf value Is System.Collections.Specialized.StringCollection Then
                 exportData(setting.Name) = DirectCast(value, System.Collections.Specialized.StringCollection).Cast(Of String)().ToList()
+            ElseIf value IsNot Nothing AndAlso Not TypeOf value Is IConvertible Then
+                ' A structured value such as a Color, Size or TimeSpan is written as its
+                ' TypeConverter's invariant text, which ConvertValue reads back.
+                exportData(setting.Name) = System.ComponentModel.TypeDescriptor.GetConverter(value).ConvertToInvariantString(value)
             Else
                 exportData(setting.Name) = value
             End If
@@ -150,9 +158,16 @@ Public NotInheritable Class SettingsHelper
             Return collection
         End If
 
-        ' Throws InvalidCastException when no conversion exists and FormatException for text that
-        ' cannot be parsed.
-        Return Convert.ChangeType(value, targetType)
+        ' Types that are not IConvertible are read from the invariant text their TypeConverter gave
+        ' on export.
+        If Not GetType(IConvertible).IsAssignableFrom(targetType) Then
+            Return System.ComponentModel.TypeDescriptor.GetConverter(targetType).ConvertFromInvariantString(CStr(value))
+        End If
+
+        ' JSON text is invariant, so it is parsed with the invariant culture. Throws
+        ' InvalidCastException when no conversion exists and FormatException for text that cannot
+        ' be parsed.
+        Return Convert.ChangeType(value, targetType, System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
 End Class

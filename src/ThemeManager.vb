@@ -825,11 +825,12 @@ Public Module ThemeManager
         ''' Both flags are read only once, the first time a control is seen, and never recomputed.
         ''' After theming, a control holds non-system palette colors that would look custom on a
         ''' second read, so recomputing would freeze every control on its first theme. Named
-        ''' non-system colors such as Color.White also count as custom.
+        ''' non-system colors such as Color.White also count as custom. A color equal to the
+        ''' parent's is inherited from it, as after the parent was themed, and does not count.
         ''' </summary>
         Public Sub New(c As Control)
-            HasCustomForeColor = IsLikelyUserColor(c.ForeColor)
-            HasCustomBackColor = IsLikelyUserColor(c.BackColor)
+            HasCustomForeColor = IsLikelyUserColor(c.ForeColor) AndAlso (c.Parent Is Nothing OrElse c.ForeColor <> c.Parent.ForeColor)
+            HasCustomBackColor = IsLikelyUserColor(c.BackColor) AndAlso (c.Parent Is Nothing OrElse c.BackColor <> c.Parent.BackColor)
         End Sub
     End Class
 

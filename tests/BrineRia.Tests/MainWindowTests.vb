@@ -16,6 +16,8 @@ Public Class MainWindowTests
         Assert.Equal({"alice"}, main.ComboBoxUserName.Items.Cast(Of AccountItem)().Select(Function(a) a.Username))
         Assert.Equal("alice", main.ComboBoxUserName.Text)
         Assert.NotEqual(SystemColors.Control.ToArgb(), main.BackColor.ToArgb())
+        ' A button with no colors of its own gets the theme's button color, not the form's it inherits.
+        Assert.Equal(Color.FromArgb(67, 76, 94).ToArgb(), main.BtnCoffee.BackColor.ToArgb())
         main.chkTopMost.Checked = True
         Assert.True(main.TopMost)
         main.chkTopMost.Checked = False

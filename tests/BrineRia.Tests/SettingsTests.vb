@@ -39,6 +39,32 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub SettingsHelper_RoundTripsNumbersAndColorsInAnyCulture()
+        Dim file = Path.GetTempFileName()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        ' Settings of kinds the program has none of yet, made like its own.
+        For Each kind In {GetType(Double), GetType(Color)}
+            My.Settings.Properties.Add(New Configuration.SettingsProperty(My.Settings.Properties("UiTheme")) With {.Name = "Added" & kind.Name, .PropertyType = kind, .DefaultValue = Nothing})
+        Next
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("da-DK")
+            My.Settings("AddedDouble") = 1.5
+            My.Settings("AddedColor") = Color.FromArgb(1, 2, 3)
+            SettingsHelper.ExportAllSettings(file)
+            My.Settings("AddedDouble") = 0.0
+            My.Settings("AddedColor") = Color.Empty
+
+            SettingsHelper.ImportAllSettings(file)
+            Assert.Equal(1.5, My.Settings("AddedDouble"))
+            Assert.Equal(Color.FromArgb(1, 2, 3), My.Settings("AddedColor"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            My.Settings.Properties.Remove("AddedDouble")
+            My.Settings.Properties.Remove("AddedColor")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Save_KeepsTheSettingsLeftAtTheirDefaults()
         My.Settings.Save()
         Dim userConfig = New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)).

@@ -243,7 +243,12 @@ Public Class WebServiceTests
     Public Sub UnhandledException_IsSentWithTheUsersComment()
         UseApiKey(File.ReadAllText(Path.Combine(StubDir, "reportkey.txt")).Trim())
         Dim comment = "Reach me at " & Guid.NewGuid().ToString("N")
-        My.Forms.Form1.Show()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        ' As at the start or after the main window closed: no form is open. Finnish times have dots.
+        For Each openForm In Application.OpenForms.Cast(Of Form)().ToList()
+            openForm.Close()
+        Next
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
         Using driver As New DialogDriver(comment)
             ' What Program's handlers do with an exception nothing caught.
             Dim reported = ExceptionReporter.ReportExceptionSafeAsync(New InvalidOperationException("Boom"), "Global UI thread exception")
@@ -251,8 +256,10 @@ Public Class WebServiceTests
             DialogDriver.Pump(100)
             Assert.StartsWith("Thank you very much for your error message", driver.Messages.Single())
         End Using
+        Threading.Thread.CurrentThread.CurrentCulture = culture
         Dim stored = Directory.GetFiles(Path.Combine(StubDir, "reports")).Select(Function(f) File.ReadAllText(f)).Single(Function(t) t.Contains(comment))
         Assert.Contains("Boom", stored)
+        Assert.Matches("""timestamp"":""\d{4}-\d\d-\d\dT\d\d:\d\d:\d\dZ""", stored)
     End Sub
 
     <Fact>
