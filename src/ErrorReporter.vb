@@ -193,7 +193,7 @@ Public Module ErrorReporter
 
 		' Service now requires timestamp in specific format
 		Dim utcTime As DateTime = DateTime.UtcNow
-		testPayload.timestamp = utcTime.ToString("yyyy-MM-ddTHH:mm:ssZ")
+		testPayload.timestamp = utcTime.ToString("yyyy-MM-ddTHH:mm:ssZ", System.Globalization.CultureInfo.InvariantCulture)
 
 		' Service now requires extra data
 		testPayload.extra = "Testdata"
