@@ -249,14 +249,17 @@ Public Class WebServiceTests
             openForm.Close()
         Next
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
-        Using driver As New DialogDriver(comment)
-            ' What Program's handlers do with an exception nothing caught.
-            Dim reported = ExceptionReporter.ReportExceptionSafeAsync(New InvalidOperationException("Boom"), "Global UI thread exception")
-            Wait(reported.ContinueWith(Function(t) True))
-            DialogDriver.Pump(100)
-            Assert.StartsWith("Thank you very much for your error message", driver.Messages.Single())
-        End Using
-        Threading.Thread.CurrentThread.CurrentCulture = culture
+        Try
+            Using driver As New DialogDriver(comment)
+                ' What Program's handlers do with an exception nothing caught.
+                Dim reported = ExceptionReporter.ReportExceptionSafeAsync(New InvalidOperationException("Boom"), "Global UI thread exception")
+                Wait(reported.ContinueWith(Function(t) True))
+                DialogDriver.Pump(100)
+                Assert.StartsWith("Thank you very much for your error message", driver.Messages.Single())
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Dim stored = Directory.GetFiles(Path.Combine(StubDir, "reports")).Select(Function(f) File.ReadAllText(f)).Single(Function(t) t.Contains(comment))
         Assert.Contains("Boom", stored)
         Assert.Matches("""timestamp"":""\d{4}-\d\d-\d\dT\d\d:\d\d:\d\dZ""", stored)
