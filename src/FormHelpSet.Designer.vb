@@ -30,21 +30,21 @@ Partial Class FormHelpSet
         Me.LblRecallHotKey = New System.Windows.Forms.Label()
         Me.BtnDeleteAllCreds = New System.Windows.Forms.Button()
         Me.PanelEULA = New System.Windows.Forms.Panel()
-        Me.WebView22 = New Microsoft.Web.WebView2.WinForms.WebView2()
+        Me.WebViewEULA = New Microsoft.Web.WebView2.WinForms.WebView2()
         Me.PanelAcceptEULA = New System.Windows.Forms.Panel()
         Me.BtnEULA_OK = New System.Windows.Forms.Button()
         Me.LinkLabelBuyCoffee = New System.Windows.Forms.LinkLabel()
         Me.ComboBoxTopics = New System.Windows.Forms.ComboBox()
         Me.ChkboxCallPW = New System.Windows.Forms.CheckBox()
-        Me.WebView21 = New Microsoft.Web.WebView2.WinForms.WebView2()
+        Me.WebViewHelp = New Microsoft.Web.WebView2.WinForms.WebView2()
         Me.BtnChkUpdate = New System.Windows.Forms.Button()
         Me.GroupBoxCoffee = New System.Windows.Forms.GroupBox()
         Me.PictureBoxBuyButton = New System.Windows.Forms.PictureBox()
         Me.PicQR = New System.Windows.Forms.PictureBox()
         Me.PanelEULA.SuspendLayout()
-        CType(Me.WebView22, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.WebViewEULA, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.PanelAcceptEULA.SuspendLayout()
-        CType(Me.WebView21, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.WebViewHelp, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.GroupBoxCoffee.SuspendLayout()
         CType(Me.PictureBoxBuyButton, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.PicQR, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -104,22 +104,22 @@ Partial Class FormHelpSet
         '
         'PanelEULA
         '
-        Me.PanelEULA.Controls.Add(Me.WebView22)
+        Me.PanelEULA.Controls.Add(Me.WebViewEULA)
         Me.PanelEULA.Location = New System.Drawing.Point(814, 20)
         Me.PanelEULA.Name = "PanelEULA"
         Me.PanelEULA.Size = New System.Drawing.Size(279, 124)
         Me.PanelEULA.TabIndex = 20
         '
-        'WebView22
+        'WebViewEULA
         '
-        Me.WebView22.AllowExternalDrop = True
-        Me.WebView22.CreationProperties = Nothing
-        Me.WebView22.DefaultBackgroundColor = System.Drawing.Color.White
-        Me.WebView22.Location = New System.Drawing.Point(71, 55)
-        Me.WebView22.Name = "WebView22"
-        Me.WebView22.Size = New System.Drawing.Size(75, 23)
-        Me.WebView22.TabIndex = 0
-        Me.WebView22.ZoomFactor = 1.0R
+        Me.WebViewEULA.AllowExternalDrop = True
+        Me.WebViewEULA.CreationProperties = Nothing
+        Me.WebViewEULA.DefaultBackgroundColor = System.Drawing.Color.White
+        Me.WebViewEULA.Location = New System.Drawing.Point(71, 55)
+        Me.WebViewEULA.Name = "WebViewEULA"
+        Me.WebViewEULA.Size = New System.Drawing.Size(75, 23)
+        Me.WebViewEULA.TabIndex = 0
+        Me.WebViewEULA.ZoomFactor = 1.0R
         '
         'PanelAcceptEULA
         '
@@ -168,16 +168,16 @@ Partial Class FormHelpSet
         Me.ChkboxCallPW.Text = "Retrive last PW with " & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "Hotkey"
         Me.ChkboxCallPW.UseVisualStyleBackColor = True
         '
-        'WebView21
+        'WebViewHelp
         '
-        Me.WebView21.AllowExternalDrop = True
-        Me.WebView21.CreationProperties = Nothing
-        Me.WebView21.DefaultBackgroundColor = System.Drawing.Color.White
-        Me.WebView21.Location = New System.Drawing.Point(12, 61)
-        Me.WebView21.Name = "WebView21"
-        Me.WebView21.Size = New System.Drawing.Size(563, 389)
-        Me.WebView21.TabIndex = 27
-        Me.WebView21.ZoomFactor = 1.0R
+        Me.WebViewHelp.AllowExternalDrop = True
+        Me.WebViewHelp.CreationProperties = Nothing
+        Me.WebViewHelp.DefaultBackgroundColor = System.Drawing.Color.White
+        Me.WebViewHelp.Location = New System.Drawing.Point(12, 61)
+        Me.WebViewHelp.Name = "WebViewHelp"
+        Me.WebViewHelp.Size = New System.Drawing.Size(563, 389)
+        Me.WebViewHelp.TabIndex = 27
+        Me.WebViewHelp.ZoomFactor = 1.0R
         '
         'BtnChkUpdate
         '
@@ -229,7 +229,7 @@ Partial Class FormHelpSet
         Me.ClientSize = New System.Drawing.Size(765, 466)
         Me.Controls.Add(Me.GroupBoxCoffee)
         Me.Controls.Add(Me.BtnChkUpdate)
-        Me.Controls.Add(Me.WebView21)
+        Me.Controls.Add(Me.WebViewHelp)
         Me.Controls.Add(Me.ChkboxCallPW)
         Me.Controls.Add(Me.ComboBoxTopics)
         Me.Controls.Add(Me.LinkLabelBuyCoffee)
@@ -246,9 +246,9 @@ Partial Class FormHelpSet
         Me.Name = "FormHelpSet"
         Me.Text = "Help and settings"
         Me.PanelEULA.ResumeLayout(False)
-        CType(Me.WebView22, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.WebViewEULA, System.ComponentModel.ISupportInitialize).EndInit()
         Me.PanelAcceptEULA.ResumeLayout(False)
-        CType(Me.WebView21, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.WebViewHelp, System.ComponentModel.ISupportInitialize).EndInit()
         Me.GroupBoxCoffee.ResumeLayout(False)
         CType(Me.PictureBoxBuyButton, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.PicQR, System.ComponentModel.ISupportInitialize).EndInit()
@@ -269,8 +269,8 @@ Partial Class FormHelpSet
     Friend WithEvents LinkLabelBuyCoffee As LinkLabel
     Friend WithEvents ComboBoxTopics As ComboBox
     Friend WithEvents ChkboxCallPW As CheckBox
-    Friend WithEvents WebView21 As Microsoft.Web.WebView2.WinForms.WebView2
-    Friend WithEvents WebView22 As Microsoft.Web.WebView2.WinForms.WebView2
+    Friend WithEvents WebViewHelp As Microsoft.Web.WebView2.WinForms.WebView2
+    Friend WithEvents WebViewEULA As Microsoft.Web.WebView2.WinForms.WebView2
     Friend WithEvents BtnChkUpdate As Button
     Friend WithEvents GroupBoxCoffee As GroupBox
     Friend WithEvents PictureBoxBuyButton As PictureBox

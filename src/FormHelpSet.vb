@@ -3,7 +3,6 @@ Imports System.Text.Json
 Imports System.Collections.Specialized
 Imports CredentialManagement
 Imports System.IO
-Imports BrineRia.UserNotification
 Imports System.Threading
 Imports Microsoft.Web.WebView2.Core
 Imports System.ComponentModel
@@ -43,7 +42,7 @@ Public Class FormHelpSet
 
     End Sub
     Private Sub cboTheme_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboTheme.SelectedIndexChanged
-        ' Setting DataSource and SelectedItem in Form2_Load raises this event. The _isLoading
+        ' Setting DataSource and SelectedItem in FormHelpSet_Load raises this event. The _isLoading
         ' guard stops those changes from reapplying and re-saving the theme, because Load applies
         ' it itself.
         If _isLoading OrElse cboTheme.SelectedItem Is Nothing Then
@@ -53,7 +52,7 @@ Public Class FormHelpSet
         Dim selectedTheme = CType([Enum].Parse(GetType(ThemeManager.AppTheme), cboTheme.SelectedItem.ToString()), ThemeManager.AppTheme)
         ThemeManager.SetTheme(selectedTheme, True)
 
-        ' The theme is stored by name and parsed back in Form2_Load.
+        ' The theme is stored by name and parsed back in FormHelpSet_Load.
         My.Settings.UiTheme = selectedTheme.ToString()
         My.Settings.Save()
 
@@ -229,11 +228,11 @@ Public Class FormHelpSet
         HideEulaPanels()
     End Sub
 
-    Private Sub Form2_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub FormHelpSet_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         Form1.BringToFront()
     End Sub
 
-    Private Sub Form2_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub FormHelpSet_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
         Form1.BringToFront()
     End Sub
     Private Sub LinkLabelBuyCoffee_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabelBuyCoffee.LinkClicked
@@ -338,16 +337,16 @@ Public Class FormHelpSet
 
             ' Nothing as the browser folder means the installed WebView2 runtime is used.
             Dim env = Await CoreWebView2Environment.CreateAsync(Nothing, userDataDir, options)
-            Await WebView21.EnsureCoreWebView2Async(env)
+            Await WebViewHelp.EnsureCoreWebView2Async(env)
 
-            WebView21.CoreWebView2.Settings.IsSwipeNavigationEnabled = False
+            WebViewHelp.CoreWebView2.Settings.IsSwipeNavigationEnabled = False
 
-            With WebView21.CoreWebView2
+            With WebViewHelp.CoreWebView2
                 .SetVirtualHostNameToFolderMapping("apphelp", helpRoot, CoreWebView2HostResourceAccessKind.DenyCors)
-                AddHandler .NavigationStarting, AddressOf WebView21_NavigationStarting
-                AddHandler .NavigationCompleted, AddressOf WebView21_NavigationCompleted
+                AddHandler .NavigationStarting, AddressOf WebViewHelp_NavigationStarting
+                AddHandler .NavigationCompleted, AddressOf WebViewHelp_NavigationCompleted
             End With
-            ConfigureWebViewContextMenu(WebView21)
+            ConfigureWebViewContextMenu(WebViewHelp)
             BuildHelpTopics()
 
             ' DataSource is cleared before DisplayMember and ValueMember are set, so rebinding
@@ -362,12 +361,12 @@ Public Class FormHelpSet
             If _helpTopics.Count > 0 Then
                 ComboBoxTopics.SelectedIndex = 0
             Else
-                WebView21.CoreWebView2.NavigateToString("<html><body style='font-family:Segoe UI;padding:20px;'><h2>Ingen hjælpeemner fundet.</h2></body></html>")
+                WebViewHelp.CoreWebView2.NavigateToString("<html><body style='font-family:Segoe UI;padding:20px;'><h2>Ingen hjælpeemner fundet.</h2></body></html>")
             End If
         Catch ex As Exception
             ' Any failure while starting the help view hides it, disables topic selection and lays
             ' a label with the error message over its place.
-            WebView21.Visible = False
+            WebViewHelp.Visible = False
             ComboBoxTopics.Enabled = False
 
             Dim fallbackLabel As New Label() With {
@@ -376,12 +375,12 @@ Public Class FormHelpSet
                 .TextAlign = ContentAlignment.MiddleCenter,
                 .Font = New Drawing.Font("Segoe UI", 9.0F),
                 .ForeColor = SystemColors.GrayText,
-                .Height = WebView21.Height,
-                .Width = WebView21.Width + 20,
-                .Location = WebView21.Location
+                .Height = WebViewHelp.Height,
+                .Width = WebViewHelp.Width + 20,
+                .Location = WebViewHelp.Location
             }
-            If WebView21.Parent IsNot Nothing Then
-                WebView21.Parent.Controls.Add(fallbackLabel)
+            If WebViewHelp.Parent IsNot Nothing Then
+                WebViewHelp.Parent.Controls.Add(fallbackLabel)
                 fallbackLabel.BringToFront()
             End If
         End Try
@@ -450,7 +449,7 @@ Public Class FormHelpSet
             Me.TopMost = Form1.chkTopMost.Checked
         End Try
     End Function
-    Private Async Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Async Sub FormHelpSet_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' _isLoading must be set before cboTheme is bound and cleared before the help view starts.
         _isLoading = True
         cboTheme.DataSource = [Enum].GetNames(GetType(ThemeManager.AppTheme))
@@ -599,7 +598,7 @@ Public Class FormHelpSet
     End Sub
 
     Private Sub NavigateHelpTopic(topic As HelpTopic)
-        If WebView21.CoreWebView2 Is Nothing Then
+        If WebViewHelp.CoreWebView2 Is Nothing Then
             Return
         End If
 
@@ -610,14 +609,14 @@ Public Class FormHelpSet
 
         'If the HTML file isn't found.
         If Not File.Exists(targetPath) Then
-            WebView21.CoreWebView2.NavigateToString(BuildMissingHelpPage(topic))
+            WebViewHelp.CoreWebView2.NavigateToString(BuildMissingHelpPage(topic))
             Return
         End If
 
         ' The URL keeps the #fragment so the page scrolls to that section. Backslashes become
         ' forward slashes for the URL.
         Dim url = "https://apphelp/" & topic.FileName.Replace("\", "/")
-        WebView21.CoreWebView2.Navigate(url)
+        WebViewHelp.CoreWebView2.Navigate(url)
 
     End Sub
 
@@ -694,7 +693,7 @@ Public Class FormHelpSet
     End Function
 
 
-    Private Sub WebView21_NavigationStarting(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2NavigationStartingEventArgs)
+    Private Sub WebViewHelp_NavigationStarting(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2NavigationStartingEventArgs)
         Dim uri = If(e.Uri, String.Empty)
 
         ' Only the apphelp virtual host, about:blank and data: URIs load inside the view. The
@@ -719,21 +718,21 @@ Public Class FormHelpSet
         End If
     End Sub
 
-    Private Sub WebView21_NavigationCompleted(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2NavigationCompletedEventArgs)
-        If WebView21.CoreWebView2 Is Nothing Then
+    Private Sub WebViewHelp_NavigationCompleted(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2NavigationCompletedEventArgs)
+        If WebViewHelp.CoreWebView2 Is Nothing Then
             Exit Sub
         End If
 
         ' Every successful load strips title attributes, so hover tooltips do not appear.
         If e.IsSuccess Then
             ' Remove title attributes to suppress link preview popup
-            SuppressLinkPreview(WebView21)
+            SuppressLinkPreview(WebViewHelp)
             Exit Sub
         End If
         ' A navigation cancelled in NavigationStarting also ends here, unsuccessful; the page stays.
         If e.WebErrorStatus = CoreWebView2WebErrorStatus.OperationCanceled Then Exit Sub
 
-        Dim currentSource = If(WebView21.Source?.ToString(), String.Empty)
+        Dim currentSource = If(WebViewHelp.Source?.ToString(), String.Empty)
         ' Only failed loads of help pages are replaced with the missing-file page. Failures on any
         ' other URL are left as they are.
         If Not currentSource.StartsWith("https://apphelp/", StringComparison.OrdinalIgnoreCase) Then
@@ -742,7 +741,7 @@ Public Class FormHelpSet
 
         Dim relativePath = currentSource.Substring("https://apphelp/".Length).Replace("/", CStr(Path.DirectorySeparatorChar))
         Dim topic = FindHelpTopicByFileName(relativePath)
-        WebView21.CoreWebView2.NavigateToString(BuildMissingHelpPage(topic))
+        WebViewHelp.CoreWebView2.NavigateToString(BuildMissingHelpPage(topic))
     End Sub
 
     Private Sub SuppressLinkPreview(webView As Microsoft.Web.WebView2.WinForms.WebView2)
@@ -811,7 +810,7 @@ Public Class FormHelpSet
         PanelEULA.Dock = DockStyle.Fill
         PanelEULA.Margin = Padding.Empty
 
-        WebView22.Dock = DockStyle.Fill
+        WebViewEULA.Dock = DockStyle.Fill
 
         PanelAcceptEULA.Dock = DockStyle.Fill
         PanelAcceptEULA.Margin = Padding.Empty
@@ -841,19 +840,19 @@ Public Class FormHelpSet
                 customSchemeRegistrations:=Nothing)
 
             ' The CoreWebView2 is created only on the first open. Later opens reuse it.
-            If WebView22.CoreWebView2 Is Nothing Then
+            If WebViewEULA.CoreWebView2 Is Nothing Then
                 Dim env = Await CoreWebView2Environment.CreateAsync(Nothing, userDataDir, options)
-                Await WebView22.EnsureCoreWebView2Async(env)
+                Await WebViewEULA.EnsureCoreWebView2Async(env)
             End If
 
-            If WebView22.CoreWebView2 IsNot Nothing Then
+            If WebViewEULA.CoreWebView2 IsNot Nothing Then
                 Try
                     ' A failure here is ignored and navigation still goes ahead.
-                    WebView22.CoreWebView2.SetVirtualHostNameToFolderMapping("apphelp", helpRoot, CoreWebView2HostResourceAccessKind.DenyCors)
+                    WebViewEULA.CoreWebView2.SetVirtualHostNameToFolderMapping("apphelp", helpRoot, CoreWebView2HostResourceAccessKind.DenyCors)
                 Catch ex As Exception
                 End Try
 
-                ConfigureWebViewContextMenu(WebView22)
+                ConfigureWebViewContextMenu(WebViewEULA)
             End If
 
             PanelEULA.Visible = True
@@ -861,8 +860,8 @@ Public Class FormHelpSet
             Dim eulaUrl = "https://apphelp/licens.html"
             ' The licence loads through the same apphelp host, so licens.html must sit in the Help
             ' folder.
-            WebView22.CoreWebView2.Navigate(eulaUrl)
-            SuppressLinkPreview(WebView22)
+            WebViewEULA.CoreWebView2.Navigate(eulaUrl)
+            SuppressLinkPreview(WebViewEULA)
             _eulaLayout.BringToFront()
             CenterEulaOkButton()
         Catch ex As Exception

@@ -68,7 +68,7 @@ Public Class FormUpdatePrompt
         Close()
     End Sub
 
-    Private Sub FrmUpdatePrompt_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub FormUpdatePrompt_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Only happens when no button was clicked, such as the title-bar close; the default
         ' postpones by one day.
         If PromptResult Is Nothing Then

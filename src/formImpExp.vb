@@ -25,7 +25,7 @@ Public Class formImpExp
         End If
     End Sub
 
-    Private Sub imxp_form_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub formImpExp_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Set theme
         Dim currentTheme = ThemeManager.ParseTheme(My.Settings.UiTheme, ThemeManager.AppTheme.DarkSteelBlue)
         ThemeManager.SetTheme(currentTheme, False)

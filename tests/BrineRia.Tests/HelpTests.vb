@@ -19,15 +19,15 @@ Public Class HelpTests
     <Fact>
     Public Sub Topics_OpenTheFirstAndNavigateToTheirAnchors()
         Using form = OpenForm()
-            Assert.Equal("https://apphelp/index.html", form.WebView21.Source.OriginalString)
-            Assert.StartsWith("BrineRia" & vbCrLf, Page(form.WebView21))
+            Assert.Equal("https://apphelp/index.html", form.WebViewHelp.Source.OriginalString)
+            Assert.StartsWith("BrineRia" & vbCrLf, Page(form.WebViewHelp))
 
             form.ComboBoxTopics.SelectedIndex = 5
             Assert.Equal("5. PIN protection and lock", form.ComboBoxTopics.Text)
-            Assert.Equal("https://apphelp/index.html#pin", form.WebView21.Source.OriginalString)
+            Assert.Equal("https://apphelp/index.html#pin", form.WebViewHelp.Source.OriginalString)
 
             form.OpenHelp("LICENS")
-            Assert.Equal("https://apphelp/licens.html", form.WebView21.Source.OriginalString)
+            Assert.Equal("https://apphelp/licens.html", form.WebViewHelp.Source.OriginalString)
             form.OpenHelp("no-such-topic")
             Assert.Equal(0, form.ComboBoxTopics.SelectedIndex)
         End Using
@@ -41,11 +41,11 @@ Public Class HelpTests
             Dim realRoot = helpRoot.GetValue(form)
             helpRoot.SetValue(form, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()))
             form.OpenHelp("licens")
-            Assert.Contains("Hjælpefil mangler" & vbCrLf & vbCrLf & "Emnet Licens peger på filen licens.html, men filen findes ikke.", Page(form.WebView21))
+            Assert.Contains("Hjælpefil mangler" & vbCrLf & vbCrLf & "Emnet Licens peger på filen licens.html, men filen findes ikke.", Page(form.WebViewHelp))
 
             helpRoot.SetValue(form, realRoot)
-            form.WebView21.CoreWebView2.Navigate("https://apphelp/gone.html")
-            Assert.Contains("Emnet gone.html peger på filen gone.html", Page(form.WebView21))
+            form.WebViewHelp.CoreWebView2.Navigate("https://apphelp/gone.html")
+            Assert.Contains("Emnet gone.html peger på filen gone.html", Page(form.WebViewHelp))
         End Using
     End Sub
 
@@ -61,15 +61,15 @@ Public Class HelpTests
         Try
             Using form = OpenForm()
                 form.OpenHelp("tips")
-                Dim shown = Page(form.WebView21)
-                form.WebView21.CoreWebView2.Navigate("https://vendor.example/brineria")
+                Dim shown = Page(form.WebViewHelp)
+                form.WebViewHelp.CoreWebView2.Navigate("https://vendor.example/brineria")
                 ' Other schemes are cancelled outright.
-                form.WebView21.CoreWebView2.Navigate("mailto:help@vendor.example")
+                form.WebViewHelp.CoreWebView2.Navigate("mailto:help@vendor.example")
                 DialogDriver.Pump(500)
 
                 Assert.Equal({"https://vendor.example/brineria"}, File.ReadAllLines(log))
-                Assert.Equal("https://apphelp/index.html#tips", form.WebView21.Source.OriginalString)
-                Assert.Equal(shown, Page(form.WebView21))
+                Assert.Equal("https://apphelp/index.html#tips", form.WebViewHelp.Source.OriginalString)
+                Assert.Equal(shown, Page(form.WebViewHelp))
             End Using
         Finally
             Environment.SetEnvironmentVariable("PATH", oldPath)
@@ -79,7 +79,7 @@ Public Class HelpTests
     <Fact>
     Public Sub ContextMenu_KeepsReloadPrintAndCopyOnly()
         Using form = OpenForm()
-            Dim box = form.WebView21.Controls(0)
+            Dim box = form.WebViewHelp.Controls(0)
             box.ContextMenuStrip.Show(box, New Drawing.Point(10, 10))
             Dim items = box.ContextMenuStrip.Items.Cast(Of ToolStripItem)().Select(Function(i) If(TypeOf i Is ToolStripSeparator, "-", i.Text)).ToList()
             box.ContextMenuStrip.Close()
@@ -95,8 +95,8 @@ Public Class HelpTests
                 DialogDriver.Pump(100)
                 Assert.True(form.PanelEULA.Visible AndAlso form.PanelAcceptEULA.Visible)
                 Assert.IsType(Of TableLayoutPanel)(form.PanelEULA.Parent)
-                Assert.Equal("https://apphelp/licens.html", form.WebView22.Source.OriginalString)
-                Assert.StartsWith("BrineRia licence terms", Page(form.WebView22))
+                Assert.Equal("https://apphelp/licens.html", form.WebViewEULA.Source.OriginalString)
+                Assert.StartsWith("BrineRia licence terms", Page(form.WebViewEULA))
 
                 form.BtnEULA_OK.PerformClick()
                 Assert.False(form.PanelEULA.Visible OrElse form.PanelAcceptEULA.Visible)
