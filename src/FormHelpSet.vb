@@ -15,7 +15,6 @@ Public Class FormHelpSet
     Public Event HotKeyChanged As EventHandler
     Private _isLoading As Boolean = False
     Private _eulaLayout As TableLayoutPanel
-    Private _accounts As BindingList(Of AccountItem)
 
     Private tip As New ToolTip()
 
@@ -236,26 +235,6 @@ Public Class FormHelpSet
         Form1.BringToFront()
     End Sub
     Private Sub LinkLabelBuyCoffee_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabelBuyCoffee.LinkClicked
-        Process.Start(New ProcessStartInfo With {
-            .FileName = "https://buymeacoffee.com/dratelor",
-            .UseShellExecute = True
-        })
-    End Sub
-    Private Sub BtnBuyCoffee_Click(sender As Object, e As EventArgs)
-        Process.Start(New ProcessStartInfo With {
-            .FileName = "https://buymeacoffee.com/dratelor",
-            .UseShellExecute = True
-        })
-    End Sub
-
-    Private Sub PictureBoxBuyButton_Click(sender As Object, e As EventArgs)
-        Process.Start(New ProcessStartInfo With {
-            .FileName = "https://buymeacoffee.com/dratelor",
-            .UseShellExecute = True
-        })
-    End Sub
-
-    Private Sub PicQR_Click(sender As Object, e As EventArgs)
         Process.Start(New ProcessStartInfo With {
             .FileName = "https://buymeacoffee.com/dratelor",
             .UseShellExecute = True
@@ -897,14 +876,14 @@ Public Class FormHelpSet
         Return False
     End Function
 
-    Private Sub PictureBoxBuyButton_Click_1(sender As Object, e As EventArgs) Handles PictureBoxBuyButton.Click
+    Private Sub PictureBoxBuyButton_Click(sender As Object, e As EventArgs) Handles PictureBoxBuyButton.Click
         Process.Start(New ProcessStartInfo With {
             .FileName = "https://buymeacoffee.com/dratelor",
             .UseShellExecute = True
         })
     End Sub
 
-    Private Sub PicQR_Click_1(sender As Object, e As EventArgs) Handles PicQR.Click
+    Private Sub PicQR_Click(sender As Object, e As EventArgs) Handles PicQR.Click
         Process.Start(New ProcessStartInfo With {
             .FileName = "https://buymeacoffee.com/dratelor",
             .UseShellExecute = True

@@ -17,7 +17,6 @@ Public Module SecretStore
     ''' DecryptString also uses it as the IV length, which equals the 16-byte AES block.
     ''' </summary>
     Private Const InstallationSaltSize As Integer = 16
-    Private ReadOnly sharedHttpClient As New HttpClient()
     ''' <summary>
     ''' Fixed salt of older ciphertexts; DecryptString falls back to it and re-encrypts under
     ''' the installation salt. Changing these bytes leaves such values unreadable.
