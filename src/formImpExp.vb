@@ -89,7 +89,7 @@ Public Class formImpExp
         Dim passwordForPfx = certPass2
 
         ' Retrieve all relevant Credentials
-        Dim pairs As List(Of (String, String)) = CredentialHelper2.EnumerateAllWithPrefix(APP_PREFIX)
+        Dim pairs As List(Of (String, String)) = CredentialHelper.EnumerateAllWithPrefix(APP_PREFIX)
 
         ' Choose target file
         Dim savePath As String = Nothing

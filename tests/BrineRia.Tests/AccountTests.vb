@@ -37,10 +37,10 @@ Public Class AccountTests
         Dim other As New Credential With {.Target = "Other:1", .Username = "frank", .Password = "pw3"}
         other.Save()
 
-        Assert.Equal({("dave", "pw1"), ("erin", "pw2")}, CredentialHelper2.EnumerateAllWithPrefix("BrineRia:").OrderBy(Function(p) p.Item1))
+        Assert.Equal({("dave", "pw1"), ("erin", "pw2")}, CredentialHelper.EnumerateAllWithPrefix("BrineRia:").OrderBy(Function(p) p.Item1))
         Dim result = CredentialHelper.DeleteAllBrineRiaCredentials()
         Assert.Equal((2, 2, 0), result)
-        Assert.Empty(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+        Assert.Empty(CredentialHelper.EnumerateAllWithPrefix("BrineRia:"))
         Assert.Single(New CredentialSet("Other:*").Load())
     End Sub
 
@@ -59,13 +59,13 @@ Public Class AccountTests
                 helpSet.BtnDeleteAllCreds.PerformClick()
                 Assert.Equal({"Deletion cancelled. Confirmation text did not match."}, driver.Messages)
             End Using
-            Assert.Single(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+            Assert.Single(CredentialHelper.EnumerateAllWithPrefix("BrineRia:"))
 
             Using driver As New DialogDriver("DELETE", "DELETE ALL")
                 helpSet.BtnDeleteAllCreds.PerformClick()
                 Assert.Equal({"Done. Deleted 1 of 1 credential(s)."}, driver.Messages)
             End Using
-            Assert.Empty(CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+            Assert.Empty(CredentialHelper.EnumerateAllWithPrefix("BrineRia:"))
             Assert.Null(My.Settings.MyList)
             Assert.Empty(My.Forms.Form1.ComboBoxUserName.Items)
 
@@ -100,7 +100,7 @@ Public Class AccountTests
         End Using
         My.Forms.Form1.LoadUserNames()
 
-        Assert.Equal({("hanna", "pw-1")}, CredentialHelper2.EnumerateAllWithPrefix("BrineRia:"))
+        Assert.Equal({("hanna", "pw-1")}, CredentialHelper.EnumerateAllWithPrefix("BrineRia:"))
         Assert.Equal({"hanna"}, My.Forms.Form1.ComboBoxUserName.Items.Cast(Of AccountItem)().Select(Function(a) a.Username))
     End Sub
 
