@@ -10,7 +10,7 @@ Public Class ApiKeyService
 
     Private Shared ReadOnly AppFolder As String = Path.Combine(
         Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
-        Application.CompanyName.ToString, "Data\")
+        Application.CompanyName, "Data\")
     Private Shared ReadOnly SecretFilePath As String = Path.Combine(AppFolder, "HttpsData.dat")
     ''' <summary>
     ''' Must be the same bytes for Protect and Unprotect; changing them makes the existing
@@ -28,18 +28,18 @@ Public Class ApiKeyService
         If String.IsNullOrWhiteSpace(secretValue) Then Throw New ArgumentException("secretValue er tom.")
         Directory.CreateDirectory(AppFolder)
         Dim plain As Byte() = Nothing
-        Dim unprotected As Byte() = Nothing
+        Dim protectedBytes As Byte() = Nothing
         Try
             plain = Encoding.UTF8.GetBytes(secretValue)
             ' LocalMachine scope: any account on this machine can unprotect it, but the file
             ' cannot be read on another machine.
-            unprotected = ProtectedData.Protect(plain, Entropy, DataProtectionScope.LocalMachine)
+            protectedBytes = ProtectedData.Protect(plain, Entropy, DataProtectionScope.LocalMachine)
             ' Overwrites any earlier secret; keys derived from the old secret no longer
             ' decrypt stored ciphers.
-            File.WriteAllBytes(SecretFilePath, unprotected)
+            File.WriteAllBytes(SecretFilePath, protectedBytes)
         Finally
             If plain IsNot Nothing Then Array.Clear(plain, 0, plain.Length)
-            If unprotected IsNot Nothing Then Array.Clear(unprotected, 0, unprotected.Length)
+            If protectedBytes IsNot Nothing Then Array.Clear(protectedBytes, 0, protectedBytes.Length)
         End Try
     End Sub
 

@@ -103,17 +103,17 @@ Public Class ErrorReportForm
         Dim currentEx As System.Exception = ex
         Dim level As Integer = 0
         Dim extraInfo As String = "==========================================================" & vbCrLf &
-            "OS: " & RuntimeInformation.OSDescription.ToString() & vbCrLf &
+            "OS: " & RuntimeInformation.OSDescription & vbCrLf &
             "OS Arch: " & RuntimeInformation.OSArchitecture.ToString() & vbCrLf &
             "Process Arch: " & RuntimeInformation.ProcessArchitecture.ToString() & vbCrLf &
-            "Framework: " & RuntimeInformation.FrameworkDescription.ToString() & vbCrLf &
+            "Framework: " & RuntimeInformation.FrameworkDescription & vbCrLf &
             "64-bit OS: " & Environment.Is64BitOperatingSystem.ToString() & vbCrLf &
             "64-bit Process: " & Environment.Is64BitProcess.ToString() & vbCrLf &
             "ProcessorCount: " & Environment.ProcessorCount.ToString() & vbCrLf &
             "ProcessId: " & Process.GetCurrentProcess().Id.ToString() & vbCrLf &
-            "Culture: " & System.Globalization.CultureInfo.CurrentCulture.Name.ToString() & vbCrLf &
-            "UICulture: " & System.Globalization.CultureInfo.CurrentUICulture.Name.ToString() & vbCrLf &
-            "TimeZone: " & System.TimeZoneInfo.Local.DisplayName.ToString() & vbCrLf &
+            "Culture: " & System.Globalization.CultureInfo.CurrentCulture.Name & vbCrLf &
+            "UICulture: " & System.Globalization.CultureInfo.CurrentUICulture.Name & vbCrLf &
+            "TimeZone: " & System.TimeZoneInfo.Local.DisplayName & vbCrLf &
             "AppVersion: " & My.Application.Info.Version.ToString()
 
         While currentEx IsNot Nothing
@@ -123,7 +123,7 @@ Public Class ErrorReportForm
                 sb.AppendLine()
                 sb.AppendLine("---- Inner Exception ----")
             End If
-            sb.AppendLine("Type: " & currentEx.[GetType]().FullName)
+            sb.AppendLine("Type: " & currentEx.GetType().FullName)
             sb.AppendLine("Message: " & currentEx.Message)
             If Not String.IsNullOrWhiteSpace(currentEx.Source) Then
                 sb.AppendLine("Source: " & currentEx.Source)
@@ -166,7 +166,6 @@ Public Class ErrorReportForm
         ' Unsubscribe event handlers to avoid dangling event subscription (and possible memory leak!)
         Me.internetTimer.Stop()
         RemoveHandler Me.internetTimer.Tick, AddressOf InternetTimer_Tick
-        If Type.GetType("Mono.Runtime") Is Nothing Then RemoveHandler NetworkChange.NetworkAvailabilityChanged, AddressOf OnNetworkAvailabilityChanged
         MyBase.OnFormClosed(e)
     End Sub
 

@@ -86,7 +86,7 @@ Public Module ErrorReporter
 			Dim responseContent As String = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
 
 			If Not response.IsSuccessStatusCode Then
-				Throw New Exception($"API Error: {CInt(response.StatusCode).ToString()} - {responseContent}")
+				Throw New Exception($"API Error: {CInt(response.StatusCode)} - {responseContent}")
 			End If
 
 			Return responseContent
@@ -128,16 +128,13 @@ Public Module ErrorReporter
 
 		' 1) Udtræk linjenumre og konstruér payload
 		Dim lineNumbers = HentLinjeNumre(ex.ToString())
-		For Each lineNo In lineNumbers
-			Exit For
-		Next
 		Dim payload As New ErrorPayload With {
 			.app = Application.ProductName,
 			.environment = "Production",
-			.message = $"{ex.Message}" + vbCrLf + vbCrLf + "========================================",
+			.message = ex.Message + vbCrLf + vbCrLf + "========================================",
 			.file = "",
 			.line = 0,
-			.trace = $"{ex.ToString()}"
+			.trace = ex.ToString()
 		}
 		' Service now requires timestamp in specific format
 		Dim utcTime As DateTime = DateTime.UtcNow
@@ -147,15 +144,15 @@ Public Module ErrorReporter
 		Dim AppArch = RuntimeInformation.ProcessArchitecture.ToString()
 		Dim FrameDesc = RuntimeInformation.FrameworkDescription
 		Dim IsWin64 = Environment.Is64BitOperatingSystem.ToString()
-		Dim IsProcEnv = Environment.Is64BitProcess.ToString()
+		Dim IsProc64 = Environment.Is64BitProcess.ToString()
 		Dim ProcCount = Environment.ProcessorCount.ToString()
 		Dim ProcId = Process.GetCurrentProcess().Id.ToString()
-		Dim culture = System.Globalization.CultureInfo.CurrentCulture.Name.ToString()
-		Dim UICulture = System.Globalization.CultureInfo.CurrentUICulture.Name.ToString()
-		Dim zone = TimeZoneInfo.Local.DisplayName.ToString()
+		Dim culture = System.Globalization.CultureInfo.CurrentCulture.Name
+		Dim UICulture = System.Globalization.CultureInfo.CurrentUICulture.Name
+		Dim zone = TimeZoneInfo.Local.DisplayName
 		Dim ApplVers = My.Application.Info.Version.ToString()
-		Dim OSver = $"{Environment.OSVersion.ToString()}" + vbCrLf + vbCrLf + "========================================"
-		Dim Kommentar = $":" + vbCrLf + $"{userComment.ToString()}"
+		Dim OSver = Environment.OSVersion.ToString() + vbCrLf + vbCrLf + "========================================"
+		Dim Kommentar = ":" + vbCrLf + userComment.ToString()
 
 
 		' 2) Send JSON-payload via webservice
@@ -164,7 +161,7 @@ Public Module ErrorReporter
 			.ProcessArch = AppArch,
 			.Framework = FrameDesc,
 			.Bit64OS = IsWin64,
-			.Bit64Process = IsProcEnv,
+			.Bit64Process = IsProc64,
 			.ProcessorCount = ProcCount,
 			.ProcessId = ProcId,
 			.Culture = culture,
@@ -218,7 +215,7 @@ Public Module ErrorReporter
 		Dim responseContent As String = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
 
 		If Not response.IsSuccessStatusCode Then
-			Throw New Exception($"Ping error: {CInt(response.StatusCode).ToString()} - {responseContent}")
+			Throw New Exception($"Ping error: {CInt(response.StatusCode)} - {responseContent}")
 		End If
 
 		Return responseContent

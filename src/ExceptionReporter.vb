@@ -39,18 +39,18 @@ Public NotInheritable Class ExceptionReporter
         End If
 
         Try
-            Dim innerEx = ex.GetBaseException()
+            Dim rootEx = ex.GetBaseException()
 
             ' The original exception is passed as InnerException, so the service still receives
             ' its own type and stack trace.
             Dim friendlyEx As New Exception($"{Environment.NewLine}Source: {source}{Environment.NewLine}" &
-            $"{($"Type: {ex.GetType().FullName}" & Environment.NewLine &
+            $"Type: {ex.GetType().FullName}" & Environment.NewLine &
             $"Message: {ex.Message}" & Environment.NewLine &
-            $"Root type: {innerEx.GetType().FullName}" & Environment.NewLine &
-            $"Root message: {innerEx.Message}" & Environment.NewLine &
+            $"Root type: {rootEx.GetType().FullName}" & Environment.NewLine &
+            $"Root message: {rootEx.Message}" & Environment.NewLine &
             $"Source: {ex.Source}" & Environment.NewLine &
             $"TargetSite: {If(ex.TargetSite?.ToString(), "(ukendt)")}" & Environment.NewLine &
-            $"StackTrace: {ex.StackTrace}")}",
+            $"StackTrace: {ex.StackTrace}",
                 ex)
 
             Await ReportExceptionAsync(friendlyEx)

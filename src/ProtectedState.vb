@@ -9,7 +9,7 @@ Public Module ProtectedState
     ''' Save, load and the existence check all use this one per-user path, so they must stay in
     ''' agreement.
     ''' </summary>
-    Private ReadOnly StatePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.CompanyName.ToString, "Data\state.bin")
+    Private ReadOnly StatePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.CompanyName, "Data\state.bin")
     ''' <summary>
     ''' Keep these bytes identical. Different entropy makes existing files undecryptable, so
     ''' LoadBool would return the default.

@@ -28,7 +28,7 @@ Public Module SecretStore
     ''' salt.
     ''' </summary>
     Private ReadOnly SaltFilePath As String = Path.Combine(Environment.GetFolderPath(
-        Environment.SpecialFolder.CommonApplicationData), Application.CompanyName.ToString, "Data\HttpsData.salt")
+        Environment.SpecialFolder.CommonApplicationData), Application.CompanyName, "Data\HttpsData.salt")
 
 #Region "API key og url"
 
@@ -273,8 +273,6 @@ Public Module SecretStore
             RandomNumberGenerator.Create().GetBytes(newSalt)
             File.WriteAllBytes(SaltFilePath, newSalt)
             Return newSalt
-        Catch
-            Throw
         Finally
             ' Only a rejected salt is cleared; a valid one was returned and belongs to the
             ' caller.

@@ -85,25 +85,22 @@ Public Class formImpExp
             Exit Sub
         End If
 
-        Dim filePasswordPlain = filePass2
-        Dim passwordForPfx = certPass2
-
         ' Retrieve all relevant Credentials
         Dim pairs As List(Of (String, String)) = CredentialHelper.EnumerateAllWithPrefix(APP_PREFIX)
 
         ' Choose target file
         Dim savePath As String = Nothing
 
-        Using ofd As New SaveFileDialog
-            ofd.Title = "Save file"
-            ofd.Filter = "BrineRia-file (*.pww)|*.pww"
-            ofd.DefaultExt = "pww"
-            ofd.AddExtension = True
-            ofd.FileName = "pw-whisper-export"
+        Using sfd As New SaveFileDialog
+            sfd.Title = "Save file"
+            sfd.Filter = "BrineRia-file (*.pww)|*.pww"
+            sfd.DefaultExt = "pww"
+            sfd.AddExtension = True
+            sfd.FileName = "pw-whisper-export"
 
-            ofd.OverwritePrompt = True
-            If ofd.ShowDialog(Me) = DialogResult.OK Then
-                savePath = ofd.FileName
+            sfd.OverwritePrompt = True
+            If sfd.ShowDialog(Me) = DialogResult.OK Then
+                savePath = sfd.FileName
             End If
         End Using
         ' Cancelling the save dialog exits without exporting, though credentials were already
@@ -116,8 +113,8 @@ Public Class formImpExp
         ExportImportCrypto.ExportCredentialsToEncryptedFile(
             pairs,
             savePath,
-            filePasswordPlain,
-            passwordForPfx,
+            filePass2,
+            certPass2,
             True
         )
 
