@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports BrineRia
 
 ''' <summary>
-''' Answers the modal dialogs that a job opens, from a timer on the UI thread: each
+''' Answers the modal dialogs that a test's action opens, from a timer on the UI thread: each
 ''' SimpleInputDialog gets the next of the given texts (Nothing cancels it), as do the file
 ''' dialogs (the file name) and the error report (the comment, sent once it can be), each message box is
 ''' closed and its text kept, and any other modal window is kept with its owner and closed.
