@@ -584,7 +584,6 @@ Public Class FormHelpSet
         ' Only the file part is checked on disk. Example: "index.html#pin" is checked as
         ' Help\index.html.
         Dim targetPath = Path.Combine(helpRoot, topic.FileName.Split("#"c)(0))
-        Dim targetFullPath = Path.Combine(helpRoot, topic.FileName)
 
         'If the HTML file isn't found.
         If Not File.Exists(targetPath) Then
