@@ -25,12 +25,8 @@ Public NotInheritable Class SettingsHelper
             ' reads back.
             If TypeOf value Is System.Collections.Specialized.StringCollection Then
                 exportData(settingName) = DirectCast(value, System.Collections.Specialized.StringCollection).Cast(Of String)().ToList()
-            ElseIf value IsNot Nothing AndAlso Not TypeOf value Is IConvertible Then
-                ' A structured value such as a Color, Size or TimeSpan is written as its
-                ' TypeConverter's invariant text, which ConvertValue reads back.
-                exportData(settingName) = System.ComponentModel.TypeDescriptor.GetConverter(value).ConvertToInvariantString(value)
             Else
-                exportData(settingName) = value
+                exportData(settingName) = ToExportValue(value)
             End If
         Next
 
@@ -69,12 +65,8 @@ Public NotInheritable Class SettingsHelper
             Dim value = My.Settings(setting.Name)
             If TypeOf value Is System.Collections.Specialized.StringCollection Then
                 exportData(setting.Name) = DirectCast(value, System.Collections.Specialized.StringCollection).Cast(Of String)().ToList()
-            ElseIf value IsNot Nothing AndAlso Not TypeOf value Is IConvertible Then
-                ' A structured value such as a Color, Size or TimeSpan is written as its
-                ' TypeConverter's invariant text, which ConvertValue reads back.
-                exportData(setting.Name) = System.ComponentModel.TypeDescriptor.GetConverter(value).ConvertToInvariantString(value)
             Else
-                exportData(setting.Name) = value
+                exportData(setting.Name) = ToExportValue(value)
             End If
         Next
 
@@ -113,6 +105,17 @@ Public NotInheritable Class SettingsHelper
 
         My.Settings.Save()
     End Sub
+
+    ''' <summary>
+    ''' A structured value such as a Color, Size or TimeSpan is written as its TypeConverter's
+    ''' invariant text, which ConvertValue reads back; any other value is written as it is.
+    ''' </summary>
+    Private Shared Function ToExportValue(value As Object) As Object
+        If value IsNot Nothing AndAlso Not TypeOf value Is IConvertible Then
+            Return System.ComponentModel.TypeDescriptor.GetConverter(value).ConvertToInvariantString(value)
+        End If
+        Return value
+    End Function
 
     Private Shared Function ConvertJsonElement(element As JsonElement, targetType As Type) As Object
         ' JSON null gives Nothing for every target type.
